@@ -23,8 +23,8 @@ Partial Class ControlParameters
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.Label1 = New System.Windows.Forms.Label()
-        Me.ControlUpdate1 = New Atus.Obolus.Controls.ControlUpdate()
-        Me.ControlCollapsible1 = New Atus.Obolus.Controls.ControlCollapsible()
+        Me.ControlUpdate1 = New Ixtelix.Obolus.Controls.ControlUpdate()
+        Me.ControlCollapsible1 = New Ixtelix.Obolus.Controls.ControlCollapsible()
         Me.SuspendLayout()
         '
         'Label1
@@ -82,6 +82,6 @@ Partial Class ControlParameters
 
     End Sub
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents ControlUpdate1 As Atus.Obolus.Controls.ControlUpdate
-    Friend WithEvents ControlCollapsible1 As Atus.Obolus.Controls.ControlCollapsible
+    Friend WithEvents ControlUpdate1 As Ixtelix.Obolus.Controls.ControlUpdate
+    Friend WithEvents ControlCollapsible1 As Ixtelix.Obolus.Controls.ControlCollapsible
 End Class

@@ -1,6 +1,6 @@
 Imports System.Collections.ObjectModel
-Imports Atus.Obolus.Api
-Imports Atus.Obolus.Controls
+Imports Ixtelix.Obolus.Api
+Imports Ixtelix.Obolus.Controls
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Excel
@@ -16,7 +16,7 @@ Friend Class ControlParameters
 
 #Region "Private Controls"
 
-    Private _oboApp As Atus.Obolus.Api.Application
+    Private _oboApp As Ixtelix.Obolus.Api.Application
 
     Private WithEvents ctrlClients As ControlClients
     Private WithEvents ctrlBys As ControlBusinessYears
@@ -136,11 +136,11 @@ Friend Class ControlParameters
     ''' Setting a non-null app loads all parameters. Setting Nothing only clears the app on the two
     ''' comparison controls.
     ''' </summary>
-    Friend Property oboApp As Atus.Obolus.Api.Application
+    Friend Property oboApp As Ixtelix.Obolus.Api.Application
         Get
             Return Me._oboApp
         End Get
-        Set(ByVal value As Atus.Obolus.Api.Application)
+        Set(ByVal value As Ixtelix.Obolus.Api.Application)
             Me._oboApp = value
             ' The comparison controls get the app before LoadParameters assigns their node lists
             ' and stored selections.
@@ -151,62 +151,62 @@ Friend Class ControlParameters
             End If
         End Set
     End Property
-    Friend ReadOnly Property SelectedClient As Atus.Obolus.Api.Client
+    Friend ReadOnly Property SelectedClient As Ixtelix.Obolus.Api.Client
         Get
             Return ctrlClients.SelectedClient
         End Get
     End Property
-    Friend ReadOnly Property SelectedBusinessYear As Atus.Obolus.Api.BusinessYear
+    Friend ReadOnly Property SelectedBusinessYear As Ixtelix.Obolus.Api.BusinessYear
         Get
             Return ctrlBys.SelectedBusinessYear
         End Get
     End Property
-    Friend ReadOnly Property SelectedBAB As Atus.Obolus.Api.Bab
+    Friend ReadOnly Property SelectedBAB As Ixtelix.Obolus.Api.Bab
         Get
             Return ctrlBabs.SelectedBAB
         End Get
     End Property
-    Friend ReadOnly Property SelectedDesignView As Atus.Obolus.Api.DesignView
+    Friend ReadOnly Property SelectedDesignView As Ixtelix.Obolus.Api.DesignView
         Get
             Return ctrlViews.SelectedView
         End Get
     End Property
-    Friend ReadOnly Property SelectedPeriods As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property SelectedPeriods As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods.SelectedPeriods
         End Get
     End Property
-    Friend ReadOnly Property SelectedPeriods2 As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property SelectedPeriods2 As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods2.SelectedPeriods
         End Get
     End Property
-    Friend ReadOnly Property SelectedDesignNodes As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDesignNodes As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff.SelectedDesignNodes
         End Get
     End Property
-    Friend ReadOnly Property SelectedDesignNodes2 As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDesignNodes2 As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff2.SelectedDesignNodes
         End Get
     End Property
-    Friend ReadOnly Property SelectedDiff As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDiff As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff.SelectedDiff
         End Get
     End Property
-    Friend ReadOnly Property SelectedDiff2 As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDiff2 As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff2.SelectedDiff
         End Get
     End Property
-    Friend ReadOnly Property SelectedDiffPerc As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDiffPerc As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff.SelectedDiffPerc
         End Get
     End Property
-    Friend ReadOnly Property SelectedDiffPerc2 As Atus.Obolus.Api.DesignNodes
+    Friend ReadOnly Property SelectedDiffPerc2 As Ixtelix.Obolus.Api.DesignNodes
         Get
             Return ctrlDiff2.SelectedDiffPerc
         End Get
@@ -226,22 +226,22 @@ Friend Class ControlParameters
             Return ctrlUpdate.IsCheckboxChecked(LoadResource("UpdateControl_Param_HideEmptyString"))
         End Get
     End Property
-    Friend ReadOnly Property FirstSelectedPeriod As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property FirstSelectedPeriod As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods.FirstSelectedPeriod
         End Get
     End Property
-    Friend ReadOnly Property LastSelectedPeriod As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property LastSelectedPeriod As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods.LastSelectedPeriod
         End Get
     End Property
-    Friend ReadOnly Property FirstSelectedPeriod2 As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property FirstSelectedPeriod2 As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods2.FirstSelectedPeriod
         End Get
     End Property
-    Friend ReadOnly Property LastSelectedPeriod2 As Atus.Obolus.Api.Periods
+    Friend ReadOnly Property LastSelectedPeriod2 As Ixtelix.Obolus.Api.Periods
         Get
             Return ctrlPeriods2.LastSelectedPeriod
         End Get
@@ -523,7 +523,7 @@ Friend Class ControlParameters
         Try
             If Me.oboApp Is Nothing Then Return
 
-            Dim bab As Atus.Obolus.Api.Bab = ctrlBabs.SelectedBAB
+            Dim bab As Ixtelix.Obolus.Api.Bab = ctrlBabs.SelectedBAB
 
             If bab IsNot Nothing Then
                 If bab.Design.Views.Count > 0 Then
@@ -626,7 +626,7 @@ Friend Class ControlParameters
             Return ""
         End If
         ' The language code comes from the user's registry. A missing or blank value means D.
-        Dim strLanguage As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\ATUS\Obolus\Projekt", "Sprache", "D")
+        Dim strLanguage As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\IXTELIX\Obolus\Projekt", "Sprache", "D")
         If String.IsNullOrWhiteSpace(strLanguage) Then strLanguage = "D"
         ' Column 2 is E, column 3 is D, column 4 is F. Any other code uses column 3.
         Dim colResource As Integer = 3
@@ -654,8 +654,8 @@ Friend Class ControlParameters
         End If
         ' If every fallback is Nothing, the ERR_ marker is returned.
         If objValue IsNot Nothing Then strErrorMessage = objValue.ToString
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(wsRes)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngF)
+        If System.Runtime.InteropServices.Marshal.IsComObject(wsRes) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(wsRes)
+        If System.Runtime.InteropServices.Marshal.IsComObject(rngF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rngF)
         Return strErrorMessage
     End Function
 

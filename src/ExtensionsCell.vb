@@ -1,4 +1,4 @@
-Imports Atus.Obolus.Api
+Imports Ixtelix.Obolus.Api
 Imports Microsoft.Office.Interop.Excel
 
 Module ExtensionsCell

@@ -105,8 +105,8 @@ Partial Class LoadReportData
             End If
             ' Both COM references are released on every pass so they do not pile up over many
             ' rows.
-            Runtime.InteropServices.Marshal.ReleaseComObject(rngText)
-            Runtime.InteropServices.Marshal.ReleaseComObject(rngValue)
+            If Runtime.InteropServices.Marshal.IsComObject(rngText) Then Runtime.InteropServices.Marshal.ReleaseComObject(rngText)
+            If Runtime.InteropServices.Marshal.IsComObject(rngValue) Then Runtime.InteropServices.Marshal.ReleaseComObject(rngValue)
         Next
     End Sub
     ''' <summary>
@@ -414,6 +414,18 @@ Partial Class LoadReportData
             rng = Ws.Range(Ws.Cells(topCell, leftCell), Ws.Cells(topCell + _designView.Rows.Count - 1, firstcolRow))
         End If
         rng.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle() = Excel.XlLineStyle.xlContinuous
+    End Sub
+    ''' <summary>
+    ''' Text box at the top of column col, right of the report, naming the report's client, business
+    ''' year, cost sheet and view, each after the caption the panel shows for it.
+    ''' </summary>
+    Private Sub DrawTextBox(ByVal col As Integer)
+        Dim cell As Excel.Range = Ws.Cells(1, col)
+        Dim textBox As Excel.Shape = Ws.Shapes.AddTextbox(Microsoft.Office.Core.MsoTextOrientation.msoTextOrientationHorizontal, cell.Left, cell.Top, 250, 75)
+        textBox.TextFrame.Characters.Text = LoadResource("ControlClientsTitle") & ": " & _client.Name & vbLf &
+            LoadResource("ControlBysTitle") & ": " & _businessYear.Name & vbLf &
+            LoadResource("ControlBabsTitle") & ": " & _bab.Name & vbLf &
+            LoadResource("ControlViewsTitle") & ": " & _designView.Name
     End Sub
 
     Friend Function LoadResource(ByVal resourceKey As String) As String

@@ -12,6 +12,7 @@ Partial Public NotInheritable Class ThisWorkbook
     <System.Diagnostics.DebuggerNonUserCodeAttribute()> _
     Public Sub New(ByVal factory As Global.Microsoft.Office.Tools.Excel.Factory, ByVal serviceProvider As Global.System.IServiceProvider)
         MyBase.New(factory, serviceProvider, "ThisWorkbook", "ThisWorkbook")
+        Globals.Factory = factory
     End Sub
 
 
@@ -135,5 +136,15 @@ Partial Public NotInheritable Class ThisWorkbook
         MyBase.OnShutdown()
 
     End Sub
+
+End Class
+
+<System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Tools.Office.ProgrammingModel.dll", "14.0.0.0")>  _
+Friend NotInheritable Partial Class Globals
+
+    Friend Shared Property ThisWorkbook As ThisWorkbook
+
+    Friend Shared Property Factory As Global.Microsoft.Office.Tools.Excel.Factory
 
 End Class

@@ -271,8 +271,8 @@ Public NotInheritable Class ThisWorkbook
         If retObj IsNot Nothing Then retval = retObj.ToString
 
         ' The COM references are released once the text has been read.
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(wsSuche)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(searchRange)
+        If System.Runtime.InteropServices.Marshal.IsComObject(wsSuche) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(wsSuche)
+        If System.Runtime.InteropServices.Marshal.IsComObject(searchRange) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(searchRange)
 
 
         Return retval
