@@ -65,7 +65,7 @@ Friend Class ControlParameters
             ctrlPeriods2 = New ControlPeriods
             ctrlDiff = New ControlSelNodesDiff
             ctrlDiff2 = New ControlSelNodesDiff
-            ctrlUpdate = New ControlUpdate
+            ctrlUpdate = ControlUpdate1
             ctrlViews = New ControlDesignViews
 
             ' Must be set before any LoadResource call, including the section titles just below,

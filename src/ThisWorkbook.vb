@@ -10,7 +10,7 @@ Public NotInheritable Class ThisWorkbook
 
     Private WithEvents ctrlParameters As ControlParameters
     Private WithEvents lrd As LoadReportData
-    Private WithEvents cmdLogin As System.Windows.Forms.Button
+    Private WithEvents cmdLogin As New System.Windows.Forms.Button
     Private ctrlLogo As ControlLogo
     Private oboApp As Ixtelix.Obolus.Api.Application
     Private isLogged As Integer

@@ -19,6 +19,7 @@ Namespace Ixtelix.Obolus.Controls
         Private ReadOnly _title As New Label With {.Dock = DockStyle.Top, .Height = 18}
         Protected ReadOnly Combo As New ComboBox With {.Dock = DockStyle.Top, .DropDownStyle = ComboBoxStyle.DropDownList, .DisplayMember = "Name"}
         Private _byCode As Boolean
+        Protected List As IEnumerable
 
         Public Sub New()
             Height = 46
@@ -36,8 +37,11 @@ Namespace Ixtelix.Obolus.Controls
             End Set
         End Property
 
-        ''' <summary>Offers the items and selects the first (none when there are none).</summary>
+        ''' <summary>Offers the items and selects the first (none when there are none); the list it already
+        ''' offers keeps its selection.</summary>
         Protected Sub SetItems(items As IEnumerable)
+            If items IsNot Nothing AndAlso items Is List Then Exit Sub
+            List = items
             _byCode = True
             Combo.Items.Clear()
             If items IsNot Nothing Then Combo.Items.AddRange(items.Cast(Of Object)().ToArray())
@@ -57,15 +61,13 @@ Namespace Ixtelix.Obolus.Controls
     Public Class ControlClients
         Inherits ControlPicker
 
-        Private _clients As Clients
         Public Event SelectedClientChanged()
 
         Public Property Clients As Clients
             Get
-                Return _clients
+                Return CType(List, Clients)
             End Get
             Set(value As Clients)
-                _clients = value
                 SetItems(value)
             End Set
         End Property
@@ -87,15 +89,13 @@ Namespace Ixtelix.Obolus.Controls
     Public Class ControlBusinessYears
         Inherits ControlPicker
 
-        Private _years As BusinessYears
         Public Event SelectedBusinessYearChanged()
 
         Public Property BusinessYears As BusinessYears
             Get
-                Return _years
+                Return CType(List, BusinessYears)
             End Get
             Set(value As BusinessYears)
-                _years = value
                 SetItems(value)
             End Set
         End Property
@@ -117,15 +117,13 @@ Namespace Ixtelix.Obolus.Controls
     Public Class ControlBabs
         Inherits ControlPicker
 
-        Private _babs As Babs
         Public Event SelectedBABChanged()
 
         Public Property Babs As Babs
             Get
-                Return _babs
+                Return CType(List, Babs)
             End Get
             Set(value As Babs)
-                _babs = value
                 SetItems(value)
             End Set
         End Property
@@ -147,14 +145,12 @@ Namespace Ixtelix.Obolus.Controls
     Public Class ControlDesignViews
         Inherits ControlPicker
 
-        Private _views As DesignViews
 
         Public Property DesignViews As DesignViews
             Get
-                Return _views
+                Return CType(List, DesignViews)
             End Get
             Set(value As DesignViews)
-                _views = value
                 SetItems(value)
             End Set
         End Property

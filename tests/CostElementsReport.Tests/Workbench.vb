@@ -59,10 +59,10 @@ Public Class Workbench
         Return Host
     End Function
 
-    ''' <summary>Every control of type T in the actions pane, top to bottom as they were created.</summary>
+    ''' <summary>Every control of type T in the actions pane (or in root), top to bottom.</summary>
     Public Function All(Of T As Control)(Optional root As Control = Nothing) As List(Of T)
         Dim found As New List(Of T)
-        For Each child As Control In If(root, Host.ActionsPane).Controls
+        For Each child As Control In If(root, Host.ActionsPane).Controls.Cast(Of Control)().Reverse()
             If TypeOf child Is T Then found.Add(CType(child, T))
             found.AddRange(All(Of T)(child))
         Next
