@@ -159,6 +159,7 @@ Public NotInheritable Class ThisWorkbook
         End If
 
 
+        ctrlParameters.SaveParameters()
         lrd = New LoadReportData()
 
         Dim wb As Excel.Workbook

@@ -363,6 +363,9 @@ Namespace Microsoft.Office.Interop.Excel
                 Case XLDataType.Number : Return value.GetNumber()
                 Case XLDataType.Boolean : Return value.GetBoolean()
                 Case XLDataType.DateTime : Return value.GetDateTime()
+                Case XLDataType.Error
+                    ' Excel hands an error on as its error number (CVErr), e.g. #REF! as -2146826265.
+                    Return -2146828288 + {2000, 2007, 2015, 2023, 2029, 2036, 2042}(Array.IndexOf({"#NULL!", "#DIV/0!", "#VALUE!", "#REF!", "#NAME?", "#NUM!", "#N/A"}, value.ToString()))
                 Case Else : Return value.ToString()
             End Select
         End Function
