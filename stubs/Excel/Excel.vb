@@ -371,10 +371,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>Sets the formula of every cell, in A1 notation or, as Excel also accepts, in R1C1.</summary>
-        Public Property Formula As String
-            Get
-                Return "=" & XL.FirstCell().FormulaA1
-            End Get
+        Public WriteOnly Property Formula As String
             Set(value As String)
                 If System.Text.RegularExpressions.Regex.IsMatch(value, "(?<![A-Za-z])R(\[-?\d+\]|\d+)?C(\[-?\d+\]|\d+)?(?![A-Za-z(])") Then
                     XL.FormulaR1C1 = value
@@ -634,10 +631,7 @@ Namespace Microsoft.Office.Interop.Excel
             _shape = shape
         End Sub
 
-        Public Property Text As String
-            Get
-                Return _shape.Text
-            End Get
+        Public WriteOnly Property Text As String
             Set(value As String)
                 _shape.Text = value
             End Set

@@ -14,6 +14,7 @@ Public Class Workbench
     Private Const LanguageKey As String = "HKEY_CURRENT_USER\Software\IXTELIX\Obolus\Projekt"
     Private ReadOnly _closer As New Timer With {.Interval = 50, .Enabled = True}
     Private ReadOnly _window As New Form
+    Private ReadOnly _language As Object = Microsoft.Win32.Registry.GetValue(LanguageKey, "Sprache", Nothing)
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly Messages As New List(Of String)
     Public Host As DocumentHost
@@ -21,11 +22,7 @@ Public Class Workbench
     Public Sub New(Optional language As String = "E", Optional writeData As Boolean = True, Optional withSettings As Boolean = False)
         Directory.CreateDirectory(Folder)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CostElementsReport.xlsx"), Document)
-        If language Is Nothing Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\IXTELIX\Obolus\Projekt").DeleteValue("Sprache", False)
-        Else
-            Microsoft.Win32.Registry.SetValue(LanguageKey, "Sprache", language)
-        End If
+        SetLanguage(language)
         If Not withSettings Then Global.CostElementsReport.My.MySettings.Default.Reset()
         If writeData Then Data().Save(DataFile)
         Environment.SetEnvironmentVariable("OBOLUS_DATA", DataFile)
@@ -83,9 +80,19 @@ Public Class Workbench
         Return combo.Items.Cast(Of Object)().Select(Function(item) combo.GetItemText(item)).ToArray()
     End Function
 
+    Private Shared Sub SetLanguage(language As Object)
+        If language Is Nothing Then
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\IXTELIX\Obolus\Projekt").DeleteValue("Sprache", False)
+        Else
+            Microsoft.Win32.Registry.SetValue(LanguageKey, "Sprache", language)
+        End If
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _closer.Dispose()
         _window.Dispose()
+        SetLanguage(_language)
+        Directory.Delete(Folder, True)
     End Sub
 
     ''' <summary>Two clients: Alpha with 2025 (cost sheets Main, calculated January to March, and Empty, none
