@@ -599,6 +599,8 @@ Friend Class ControlParameters
         ' user setting on the next load.
         AddCustomDocProperty(docSelectedPeriods, CInt(ctrlPeriods.SelectedPeriods))
         AddCustomDocProperty(docSelectedPeriods2, CInt(ctrlPeriods2.SelectedPeriods))
+        AddCustomDocProperty(docSelectedDesignNodes, ctrlDiff.DocProperty)
+        AddCustomDocProperty(docSelectedDesignNodes2, ctrlDiff2.DocProperty)
 
     End Sub
 

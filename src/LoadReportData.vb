@@ -157,15 +157,15 @@ Partial Class LoadReportData
                 If _isCheckboxChecked Then
                     ' Data rows start at row 8, directly under the seven frozen header rows.
                     Dim rng As Excel.Range = Ws.Range(Ws.Cells(2 + 6, lastColCheckBox), Ws.Cells(2 + 6 + _designView.Rows.Count - 1, lastColCheckBox))
-                    rng.Formula = "=COUNTBLANK(RC[-8]:RC[-1])"
+                    rng.Formula = "=COUNTBLANK(RC[-" & (lastColCheckBox - 3) & "]:RC[-1])"
                     rng = Ws.Range(Ws.Cells(2 + 6, 1), Ws.Cells(2 + 6 + _designView.Rows.Count - 1, lastColCheckBox))
                     Dim counter As Integer = 0
                     ' Counter is only advanced for kept rows; a deleted row shifts the following
                     ' rows up, so the same index is checked again.
                     While counter <= rng.Rows.Count
-                        ' A helper value of 8 means all eight cells to its left are blank, and the
-                        ' row is dropped.
-                        If rng.Cells(counter, lastColCheckBox).Value = 8 Then
+                        ' A helper value equal to the number of value columns (columns 3 up to the
+                        ' helper column) means all of them are blank, and the row is dropped.
+                        If rng.Cells(counter, lastColCheckBox).Value = lastColCheckBox - 3 Then
                             If rng.Rows.Count > 1 Then
                                 rng.Rows(counter).delete()
                             Else

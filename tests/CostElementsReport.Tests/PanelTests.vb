@@ -163,8 +163,24 @@ Public Class PanelTests
             Workbench.Pick(bench.One(Of ControlDesignViews)(), 1)
             Workbench.Pick(bench.All(Of ControlPeriods)()(0), 1, box:=1)
             Workbench.Pick(bench.All(Of ControlPeriods)()(0), 1)
-            bench.All(Of ControlDesignNodesDataGridView)()(0).Rows(1).Cells(0).Value = False
+            Dim grids = bench.All(Of ControlDesignNodesDataGridView)()
+            grids(0).Rows(1).Cells(0).Value = False
+            grids(0).Rows(0).Cells(1).Value = True
+            grids(0).Rows(2).Cells(1).Value = True
+            grids(1).Rows(3).Cells(0).Value = False
+            grids(1).Rows(0).Cells(2).Value = True
+            grids(1).Rows(2).Cells(2).Value = True
+            Dim lists = bench.All(Of ControlSelNodesDiff)().Select(Function(c) c.DocProperty).ToArray()
+            bench.All(Of Button)(bench.One(Of ControlUpdate)()).Single().PerformClick()
             Assert.True(bench.Host.Close())
+            For Each start As Integer In {1, 2}
+                Using saved As New XLWorkbook(bench.Document)
+                    Assert.Equal(lists, {"SelectedDesignNodes1", "SelectedDesignNodes2"}.Select(Function(p) saved.CustomProperty(p).GetValue(Of String)()))
+                End Using
+                bench.Start()
+                Assert.Equal(lists, bench.All(Of ControlSelNodesDiff)().Select(Function(c) c.DocProperty))
+                Assert.True(bench.Host.Close())
+            Next
         End Using
         Using bench As New Workbench(withSettings:=True)
             bench.Start()

@@ -85,14 +85,19 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub EmptyRowsAreDeletedOnlyWhenAskedAndEightColumnsAreBlank()
+    Public Sub EmptyRowsAreDeletedOnlyWhenAskedAndAllValueColumnsAreBlank()
         Using bench As New Workbench()
+            Dim data = Workbench.Data()
+            data...<bab>.First().@months = "1 2 3 4"
+            data...<amount>.Where(Function(a) a.@row = "r1" AndAlso a.@column = "prev").Remove()
+            data.Save(bench.DataFile)
             bench.Start()
-            Check(bench, 0, 0, 0, 1, 2, 3)
-            Check(bench, 1, 0, 0, 1, 2, 3)
+            Workbench.Pick(bench.All(Of ControlPeriods)()(0), 2, box:=1)
+            Workbench.Pick(bench.All(Of ControlPeriods)()(1), 3, box:=1)
+            Workbench.Pick(bench.All(Of ControlPeriods)()(1), 3)
             Update(bench)
             Assert.Equal({"r1", "r3", "t", ""}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
-            Assert.True(Report(bench).Cell("K8").IsEmpty())
+            Assert.True(Report(bench).Cell("M8").IsEmpty())
             bench.One(Of ControlUpdate)().Controls.OfType(Of CheckBox)().Single().Checked = False
             Update(bench)
             Assert.Equal({"r1", "r2", "r3", "t"}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
@@ -100,7 +105,7 @@ Public Class ReportTests
             Check(bench, 0, 0, 0)
             Check(bench, 1, 0, 0)
             Update(bench)
-            Assert.Equal({"r1", "r2", "r3", "t"}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
+            Assert.Equal({"r1", "r3", "t", ""}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
             Assert.Empty(bench.Messages)
         End Using
     End Sub
