@@ -171,7 +171,7 @@ Public Class PanelTests
             grids(1).Rows(0).Cells(2).Value = True
             grids(1).Rows(2).Cells(2).Value = True
             Dim lists = bench.All(Of ControlSelNodesDiff)().Select(Function(c) c.DocProperty).ToArray()
-            bench.All(Of Button)(bench.One(Of ControlUpdate)()).Single().PerformClick()
+            bench.Update()
             Assert.True(bench.Host.Close())
             For Each start As Integer In {1, 2}
                 Using saved As New XLWorkbook(bench.Document)

@@ -12,10 +12,6 @@ Public Class ReportTests
         Next
     End Sub
 
-    Private Shared Sub Update(bench As Workbench)
-        bench.All(Of Button)(bench.One(Of ControlUpdate)()).Single().PerformClick()
-    End Sub
-
     ''' <summary>The sum of the test data's amounts for a row and column over the months.</summary>
     Private Shared Function Amount(row As String, column As String, ParamArray months As Integer()) As Double
         Return Workbench.Data().Descendants("amount").Where(Function(a) a.@row = row AndAlso a.@column = column AndAlso months.Contains(CInt(a.@month))).Sum(Function(a) CDbl(a.@value))
@@ -34,7 +30,7 @@ Public Class ReportTests
             Check(bench, 0, 2, 0, 1)
             Check(bench, 1, 0, 0, 1, 2)
             Check(bench, 1, 1, 0, 2)
-            Update(bench)
+            bench.Update()
             Assert.Empty(bench.Messages)
             Dim ws = Report(bench)
             Assert.Equal("Cost elements report", ws.Cell("A1").GetString())
@@ -75,10 +71,10 @@ Public Class ReportTests
         Using bench As New Workbench()
             bench.Start()
             Check(bench, 1, 2, 0)
-            Update(bench)
+            bench.Update()
             Check(bench, 1, 2)
             Check(bench, 1, 0)
-            Update(bench)
+            bench.Update()
             Assert.Equal({"Check exactly two columns, or none, for each Diff and Diff %.", "Choose at least one column in each list."}, bench.Messages)
             Assert.Empty(bench.Host.Added)
         End Using
@@ -95,16 +91,16 @@ Public Class ReportTests
             Workbench.Pick(bench.All(Of ControlPeriods)()(0), 2, box:=1)
             Workbench.Pick(bench.All(Of ControlPeriods)()(1), 3, box:=1)
             Workbench.Pick(bench.All(Of ControlPeriods)()(1), 3)
-            Update(bench)
+            bench.Update()
             Assert.Equal({"r1", "r3", "t", ""}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
             Assert.True(Report(bench).Cell("M8").IsEmpty())
             bench.One(Of ControlUpdate)().Controls.OfType(Of CheckBox)().Single().Checked = False
-            Update(bench)
+            bench.Update()
             Assert.Equal({"r1", "r2", "r3", "t"}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
             bench.One(Of ControlUpdate)().Controls.OfType(Of CheckBox)().Single().Checked = True
             Check(bench, 0, 0, 0)
             Check(bench, 1, 0, 0)
-            Update(bench)
+            bench.Update()
             Assert.Equal({"r1", "r3", "t", ""}, Report(bench).Range("A8:A11").Cells().Select(Function(c) c.GetString()))
             Assert.Empty(bench.Messages)
         End Using
@@ -116,7 +112,7 @@ Public Class ReportTests
             bench.Start()
             Workbench.Pick(bench.All(Of ControlPeriods)()(1), 2)
             Workbench.Pick(bench.All(Of ControlPeriods)()(1), 1, box:=1)
-            Update(bench)
+            bench.Update()
             Assert.Equal({"Not enough data for the report: choose a view, both period ranges and at least one column in each list."}, bench.Messages)
             Assert.Empty(Report(bench).CellsUsed())
         End Using

@@ -80,6 +80,11 @@ Public Class Workbench
         Return combo.Items.Cast(Of Object)().Select(Function(item) combo.GetItemText(item)).ToArray()
     End Function
 
+    ''' <summary>Presses the panel's update button.</summary>
+    Public Sub Update()
+        All(Of Button)(One(Of ControlUpdate)()).Single().PerformClick()
+    End Sub
+
     Private Shared Sub SetLanguage(language As Object)
         If language Is Nothing Then
             Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\IXTELIX\Obolus\Projekt").DeleteValue("Sprache", False)
