@@ -304,8 +304,9 @@ Friend Class ControlParameters
             If My.Settings.ClientId <> 0 Then
                 ' The workbook value wins over the user setting. For example, a stored
                 ' SelectedClient of 5 with ClientId 3 in settings selects client 5. The default
-                ' argument is evaluated even when the property exists.
-                oboApp.ClientNumber = ReadDocumentProperty(docSelectedClient, oboApp.Clients.ItemById(My.Settings.ClientId).Id)
+                ' argument is evaluated even when the property exists, so a setting that names no
+                ' item of the list falls back to the first item.
+                oboApp.ClientNumber = ReadDocumentProperty(docSelectedClient, If(oboApp.Clients.ItemById(My.Settings.ClientId), oboApp.Clients(0)).Id)
             Else
                 oboApp.ClientNumber = ReadDocumentProperty(docSelectedClient, oboApp.Clients(0).Id)
             End If
@@ -317,7 +318,7 @@ Friend Class ControlParameters
             ctrlBys.BusinessYears = ctrlClients.Clients.ItemById(oboApp.ClientNumber).BusinessYears
 
             If My.Settings.BusinessYearId <> 0 Then
-                oboApp.BusinessYearNr = ReadDocumentProperty(docSelectedBusinessYear, ctrlBys.BusinessYears.ItemById(My.Settings.BusinessYearId).Id)
+                oboApp.BusinessYearNr = ReadDocumentProperty(docSelectedBusinessYear, If(ctrlBys.BusinessYears.ItemById(My.Settings.BusinessYearId), ctrlBys.BusinessYears(0)).Id)
             Else
                 oboApp.BusinessYearNr = ReadDocumentProperty(docSelectedBusinessYear, ctrlBys.BusinessYears(0).Id)
             End If
@@ -328,7 +329,7 @@ Friend Class ControlParameters
             ctrlBabs.Babs = oboApp.Babs
 
             If My.Settings.BabId <> 0 Then
-                ctrlBabs.SelectedBAB = ctrlBabs.Babs.ItemById(ReadDocumentProperty(docSelectedBAB, ctrlBabs.Babs.ItemById(My.Settings.BabId).Id))
+                ctrlBabs.SelectedBAB = ctrlBabs.Babs.ItemById(ReadDocumentProperty(docSelectedBAB, If(ctrlBabs.Babs.ItemById(My.Settings.BabId), ctrlBabs.Babs(0)).Id))
             Else
                 ctrlBabs.SelectedBAB = ctrlBabs.Babs.ItemById(ReadDocumentProperty(docSelectedBAB, ctrlBabs.Babs(0).Id))
             End If
@@ -336,7 +337,7 @@ Friend Class ControlParameters
             ctrlViews.DesignViews = ctrlBabs.SelectedBAB.Design.Views
 
             If My.Settings.ViewId <> 0 Then
-                ctrlViews.SelectedView = ctrlViews.DesignViews.ItemById(ReadDocumentProperty(docSelectedDesignView, ctrlViews.DesignViews.ItemById(My.Settings.ViewId).Id))
+                ctrlViews.SelectedView = ctrlViews.DesignViews.ItemById(ReadDocumentProperty(docSelectedDesignView, If(ctrlViews.DesignViews.ItemById(My.Settings.ViewId), ctrlViews.DesignViews(0)).Id))
             Else
                 ctrlViews.SelectedView = ctrlViews.DesignViews.ItemById(ReadDocumentProperty(docSelectedDesignView, ctrlViews.DesignViews(0).Id))
             End If
@@ -357,16 +358,16 @@ Friend Class ControlParameters
             ctrlBabs_SelectedBABChanged() 'Open function for select Periods control
 
             If Not String.IsNullOrWhiteSpace(My.Settings.DocProperty1) Then
-                ' The control shows the workbook value when it exists, but the workbook property
-                ' is then overwritten with the user setting.
+                ' The control shows the workbook value when it exists; a workbook without one
+                ' gets the user setting.
                 ctrlDiff.DocProperty = ReadDocumentProperty(docSelectedDesignNodes, My.Settings.DocProperty1)
-                AddCustomDocProperty(docSelectedDesignNodes, My.Settings.DocProperty1)
+                AddCustomDocProperty(docSelectedDesignNodes, ReadDocumentProperty(docSelectedDesignNodes, My.Settings.DocProperty1))
             Else
                 ctrlDiff.DocProperty = ReadDocumentProperty(docSelectedDesignNodes, "")
             End If
             If Not String.IsNullOrWhiteSpace(My.Settings.DocProperty2) Then
                 ctrlDiff2.DocProperty = ReadDocumentProperty(docSelectedDesignNodes2, My.Settings.DocProperty2)
-                AddCustomDocProperty(docSelectedDesignNodes2, My.Settings.DocProperty2)
+                AddCustomDocProperty(docSelectedDesignNodes2, ReadDocumentProperty(docSelectedDesignNodes2, My.Settings.DocProperty2))
             Else
                 ctrlDiff2.DocProperty = ReadDocumentProperty(docSelectedDesignNodes2, "")
             End If
@@ -432,7 +433,7 @@ Friend Class ControlParameters
                 propertyType = MsoDocProperties.msoPropertyTypeFloat
             Else
                 MessageBox.Show(
-                    String.Format(LoadResource("ErrorCustomDocProperty"), propertyType.ToString()),
+                    String.Format(LoadResource("ErrorCustomDocProperty"), tValue.ToString()),
                     LoadResource("ErrorTitle"), MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End If
@@ -480,7 +481,7 @@ Friend Class ControlParameters
             Me.oboApp.BusinessYearNr = ctrlBys.BusinessYears(0).Id
 
             ctrlBabs.Babs = oboApp.Babs
-            ctrlViews.DesignViews = ctrlBabs.SelectedBAB.Design.Views
+            ctrlViews.DesignViews = ctrlBabs.SelectedBAB?.Design.Views
             ctrlBabs_SelectedBABChanged() ' Open updates for Periods control
 
         Catch ex As Exception
@@ -499,12 +500,13 @@ Friend Class ControlParameters
             ctrlBabs.Babs = oboApp.Babs
 
             ' Without a cost sheet, views and comparison columns are cleared, and the period
-            ' controls keep their previous state.
+            ' controls are reset and disabled with the update.
             If ctrlBabs.SelectedBAB Is Nothing Then
 
                 ctrlViews.DesignViews = Nothing
                 ctrlDiff.DesignNodes = Nothing
                 ctrlDiff2.DesignNodes = Nothing
+                ctrlBabs_SelectedBABChanged()
                 Exit Sub
             End If
 
@@ -571,6 +573,8 @@ Friend Class ControlParameters
 
             Else 'bab is nothing
 
+                ctrlDiff.DesignNodes = Nothing
+                ctrlDiff2.DesignNodes = Nothing
                 ctrlPeriods.Init(Periods.None, Periods.All, CtrlPeriodsMaskType.Mensili)
                 ctrlPeriods2.Init(Periods.None, Periods.All, CtrlPeriodsMaskType.Mensili)
                 ctrlViews.Enabled = False
@@ -615,9 +619,8 @@ Friend Class ControlParameters
         Dim wsRes As Excel.Worksheet = Me.Workbook.Worksheets("Resources")
         If wsRes Is Nothing Then Return ""
 
-        ' Searches only A2:A100, case-insensitive, with partial matching. A key contained in
-        ' another key can hit that longer key's row if it comes first.
-        Dim rngF As Excel.Range = wsRes.Range("A2:A100").Find(resourceKey, , XlFindLookIn.xlValues, XlLookAt.xlPart, XlSearchOrder.xlByRows, XlSearchDirection.xlNext, False)
+        ' Searches only A2:A100, case-insensitive, for the whole key.
+        Dim rngF As Excel.Range = wsRes.Range("A2:A100").Find(resourceKey, , XlFindLookIn.xlValues, XlLookAt.xlWhole, XlSearchOrder.xlByRows, XlSearchDirection.xlNext, False)
         ' A missing key returns a marker instead of failing, for example "ERR_ControlBabsTitle".
         Dim strErrorMessage As String = String.Concat("ERR_", resourceKey)
         If rngF Is Nothing Then Return strErrorMessage

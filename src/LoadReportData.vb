@@ -76,6 +76,7 @@ Partial Class LoadReportData
             _selectedDiffPerc = selDiffPerc
             _selectedDiffPerc2 = selDiffPerc2
             _isCheckboxChecked = IsCheckboxChecked
+            _rngDiffPerc = New Excel.Range(2) {}
 
             _firstSelectedPeriod = FirstSelectedPeriod
             _lastSelectedPeriod = LastSelectedPeriod
@@ -434,8 +435,8 @@ Partial Class LoadReportData
             Return ""
         End If
 
-        ' Partial match on column A: the first cell containing the key is used.
-        Dim rngFound As Excel.Range = WsResource.Range("A2:A100").Find(resourceKey, , Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext, False)
+        ' Whole match on column A: the first cell holding the key is used.
+        Dim rngFound As Excel.Range = WsResource.Range("A2:A100").Find(resourceKey, , Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext, False)
         ' Returned when the key or its text is missing, so gaps show on the sheet.
         Dim err As String = "ERR_" & resourceKey 'Error Value
 

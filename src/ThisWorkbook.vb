@@ -100,7 +100,7 @@ Public NotInheritable Class ThisWorkbook
             ctrlError.Exception = ex
 
 
-            Application.Columns.Clear()
+            CType(Me.Worksheets("Report"), Excel.Worksheet).Columns.Clear()
             Me.ActionsPane.Controls.Clear()
             Me.ActionsPane.Controls.Add(ctrlError)
 
@@ -202,9 +202,8 @@ Public NotInheritable Class ThisWorkbook
         Dim wsSuche As Excel.Worksheet = CType(Me.Worksheets("Resources"), Excel.Worksheet)
         If wsSuche Is Nothing Then Return ""
 
-        ' Only keys in A2:A100 are searched, and the match is partial, so a key that is part of a
-        ' longer key can hit the longer key's row.
-        Dim searchRange As Excel.Range = wsSuche.Range("A2:A100").Find(resourceKey, , Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext, False)
+        ' Only keys in A2:A100 are searched, and only a cell holding the whole key matches.
+        Dim searchRange As Excel.Range = wsSuche.Range("A2:A100").Find(resourceKey, , Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext, False)
 
         ' A missing key returns a visible marker, e.g. "ERR_cmdLoginText", instead of an empty
         ' text.

@@ -93,7 +93,7 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Application = application
             Me.Document = document
             _window = New Window(Me)
-            ActiveSheet = Sheet(document.Worksheet(1))
+            ActiveSheet = Sheet(If(document.Worksheets.FirstOrDefault(Function(s) s.TabActive), document.Worksheet(1)))
         End Sub
 
         Public ReadOnly Property Windows(Index As Object) As Window

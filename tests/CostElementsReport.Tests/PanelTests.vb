@@ -50,10 +50,16 @@ Public Class PanelTests
     <Fact>
     Public Sub AnErrorAtStartupIsShownInThePane()
         Using bench As New Workbench()
-            Settings.ClientId = 99
+            Using document As New XLWorkbook(bench.Document)
+                document.CustomProperties.Add("SelectedClient", "Alpha")
+                document.Worksheet("Resources").SetTabActive()
+                document.Save()
+            End Using
             Dim host = bench.Start()
             Dim shown As ControlError = Assert.IsType(Of ControlError)(host.ActionsPane.Controls.Cast(Of Control)().Single())
-            Assert.IsType(Of NullReferenceException)(shown.Exception)
+            Assert.IsType(Of InvalidCastException)(shown.Exception)
+            ' The sheet that is active keeps its cells.
+            Assert.Contains("cmdLoginText", host.Workbook.Document.Worksheet("Resources").Column(1).CellsUsed().Select(Function(c) c.GetString()))
         End Using
     End Sub
 
@@ -88,9 +94,12 @@ Public Class PanelTests
         End Using
         Using bench As New Workbench()
             Settings.ClientId = 2
+            Settings.BusinessYearId = 2024
+            Settings.BabId = 20
             Settings.PeriodStarts = Periods.May
             Using document As New XLWorkbook(bench.Document)
                 document.CustomProperties.Add("SelectedClient", 1.0)
+                document.CustomProperties.Add("SelectedBusinessYear", 2025.0)
                 document.CustomProperties.Add("SelectedDesignView", 2.0)
                 document.CustomProperties.Add("SelectedPeriods1", 6.0)
                 document.CustomProperties.Add("SelectedDesignNodes1", "ist|0|1|1")
@@ -98,6 +107,8 @@ Public Class PanelTests
             End Using
             bench.Start()
             Assert.Equal("Alpha", bench.One(Of ControlClients)().SelectedClient.Name)
+            Assert.Equal("2025", bench.One(Of ControlBusinessYears)().SelectedBusinessYear.Name)
+            Assert.Equal("Main", bench.One(Of ControlBabs)().SelectedBAB.Name)
             Assert.Equal("Totals", bench.One(Of ControlDesignViews)().SelectedView.Name)
             Assert.Equal(Periods.February Or Periods.March, bench.All(Of ControlPeriods)()(0).SelectedPeriods)
             Dim diff As ControlSelNodesDiff = bench.All(Of ControlSelNodesDiff)()(0)
@@ -139,6 +150,11 @@ Public Class PanelTests
             Assert.True(update.Enabled AndAlso views.Enabled AndAlso ranges(0).Enabled)
             Assert.DoesNotContain("This cost sheet has no calculated periods.", bench.All(Of Label)(update).Select(Function(l) l.Text))
             Assert.Equal({"January", "February", "March"}, Workbench.Offered(ranges(1), 1))
+            ' A client whose first year has no cost sheets clears what follows as well.
+            Workbench.Pick(clients, 2)
+            Assert.Empty(Workbench.Offered(views))
+            Assert.Empty(diff(0).SelectedDesignNodes)
+            Assert.False(update.Enabled OrElse ranges(0).Enabled OrElse ranges(1).Enabled)
             Assert.Empty(bench.Messages)
         End Using
     End Sub

@@ -59,6 +59,14 @@ Public Class ReportTests
             Assert.False(ws.ShowGridLines OrElse ws.ShowZeros)
             Assert.True(ws.Column("J").Width >= 15)
             Assert.False(bench.One(Of ControlUpdate)().UpdatingData)
+            ' The same loader run again without Diff % keeps no percent format from the first run.
+            Dim panel = bench.One(Of ControlParameters)()
+            Dim loader As New LoadReportData With {.Workbook = host.Added.Last(), .Ws = host.Added.Last().Worksheets(1), .WsResource = host.Workbook.Worksheets("Resources")}
+            Dim load = Sub() loader.LoadData(panel.SelectedClient, panel.SelectedBusinessYear, panel.SelectedBAB, panel.SelectedDesignView, panel.SelectedPeriods, panel.SelectedPeriods2, panel.SelectedDesignNodes, panel.SelectedDesignNodes2, panel.SelectedDiff, panel.SelectedDiff2, panel.SelectedDiffPerc, panel.SelectedDiffPerc2, panel.IsCheckboxChecked, panel.FirstSelectedPeriod, panel.LastSelectedPeriod, panel.FirstSelectedPeriod2, panel.LastSelectedPeriod2)
+            load()
+            Check(bench, 0, 2)
+            load()
+            Assert.Equal("#,##0.0", ws.Cell("F8").Style.NumberFormat.Format)
             Dim saved = host.Workbook.Document
             Assert.Equal({1.0, 2025.0, 10.0, 1.0, 1.0, 7.0}, {"SelectedClient", "SelectedBusinessYear", "SelectedBAB", "SelectedDesignView", "SelectedPeriods1", "SelectedPeriods2"}.Select(Function(p) CDbl(saved.CustomProperty(p).Value)))
             Assert.True(host.Close())

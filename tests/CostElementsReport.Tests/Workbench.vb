@@ -102,7 +102,7 @@ Public Class Workbench
 
     ''' <summary>Two clients: Alpha with 2025 (cost sheets Main, calculated January to March, and Empty, none
     ''' calculated) and 2026 (no cost sheets); Beta with 2024 (Second, April and May; Bare, of a design
-    ''' without views).</summary>
+    ''' without views); Gamma with 2027 (no cost sheets).</summary>
     Public Shared Function Data() As XElement
         Return _
         <obolus thousandsSeparator="true" decimalPlaces="1">
@@ -149,6 +149,7 @@ Public Class Workbench
                     <bab id="21" name="Bare" design="bare" months="4"/>
                 </year>
             </client>
+            <client id="3" name="Gamma"><year id="2027" name="2027"/></client>
         </obolus>
     End Function
 
