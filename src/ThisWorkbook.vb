@@ -13,7 +13,7 @@ Public NotInheritable Class ThisWorkbook
     Private WithEvents cmdLogin As New System.Windows.Forms.Button
     Private ctrlLogo As ControlLogo
     Private oboApp As Ixtelix.Obolus.Api.Application
-    Private isLogged As Integer
+    Private loginResult As Integer
     Private isKilled As Boolean
 
     Private Sub ThisWorkbook_Startup(sender As Object, e As EventArgs) Handles Me.Startup
@@ -23,10 +23,10 @@ Public NotInheritable Class ThisWorkbook
 
             ' Only a return value of 0 counts as logged in; any other value shows only the login
             ' button.
-            isLogged = oboApp.Login("", "", "")
+            loginResult = oboApp.Login("", "", "")
             InitLoginButton()
 
-            If isLogged = 0 Then
+            If loginResult = 0 Then
 
                 ctrlLogo = New Ixtelix.Obolus.Controls.ControlLogo
                 Me.ActionsPane.Controls.Add(ctrlLogo)
@@ -55,7 +55,7 @@ Public NotInheritable Class ThisWorkbook
 
     Private Sub InitLoginButton()
 
-        If isLogged = 0 Then
+        If loginResult = 0 Then
 
             If Me.ActionsPane.Controls.Contains(cmdLogin) Then
                 Me.ActionsPane.Controls.Remove(cmdLogin)
@@ -168,7 +168,7 @@ Public NotInheritable Class ThisWorkbook
         wb = Application.Workbooks.Add()
         lrd.Workbook = wb
         ' The texts stay in this workbook's resource sheet, since the new workbook has none.
-        lrd.WsResource = CType(Me.Worksheets("Resources"), Excel.Worksheet)
+        lrd.WsResource = Me.Worksheets("Resources")
         lrd.Ws = wb.Worksheets(1)
         Application.ActiveWindow.DisplayGridlines = False
 
@@ -199,7 +199,7 @@ Public NotInheritable Class ThisWorkbook
 
     Private Function LoadResource(ByVal resourceKey As String) As String
 
-        Dim wsSuche As Excel.Worksheet = CType(Me.Worksheets("Resources"), Excel.Worksheet)
+        Dim wsSuche As Excel.Worksheet = Me.Worksheets("Resources")
         If wsSuche Is Nothing Then Return ""
 
         ' Only keys in A2:A100 are searched, and only a cell holding the whole key matches.
@@ -221,47 +221,47 @@ Public NotInheritable Class ThisWorkbook
 
 
         './. aus den Einstellungen die ausgewählte Sprache ermitteln
-        Dim testRegistration As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\IXTELIX\Obolus\Projekt", "Sprache", "D")
+        Dim language As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\IXTELIX\Obolus\Projekt", "Sprache", "D")
 
-        If String.IsNullOrWhiteSpace(testRegistration) Then
+        If String.IsNullOrWhiteSpace(language) Then
 
-            testRegistration = "D"
+            language = "D"
 
         End If
 
-        Dim customColumn As Integer = 3
+        Dim colResource As Integer = 3
 
 
         ' The language code picks the text column: E gives 2, D gives 3, F gives 4; any other code
         ' keeps column 3.
-        Select Case testRegistration
+        Select Case language
 
-            Case "E" : customColumn = 2
+            Case "E" : colResource = 2
 
-            Case "D" : customColumn = 3
+            Case "D" : colResource = 3
 
-            Case "F" : customColumn = 4
+            Case "F" : colResource = 4
 
         End Select
 
 
-        Dim retObj As Object = CType(wsSuche.Cells.Item(searchRange.Row, customColumn), Excel.Range).Value
+        Dim retObj As Object = wsSuche.Cells.Item(searchRange.Row, colResource).Value
 
         ' An empty cell falls back to the next language: F to D, then to E; D to E.
         If retObj Is Nothing OrElse retObj.ToString.Length < 1 Then
 
-            If customColumn = 4 Then
+            If colResource = 4 Then
 
                 'Stelle nicht befüllt, also im Fallback nachsehen
-                customColumn = 3
-                retObj = CType(wsSuche.Cells.Item(searchRange.Row, customColumn), Excel.Range).Value
+                colResource = 3
+                retObj = wsSuche.Cells.Item(searchRange.Row, colResource).Value
 
             End If
 
-            If retObj Is Nothing OrElse (Len(retObj.ToString) < 1 And customColumn = 3) Then
+            If retObj Is Nothing OrElse (Len(retObj.ToString) < 1 And colResource = 3) Then
                 'Stelle nicht befüllt, also im Fallback nachsehen
-                customColumn = 2
-                retObj = CType(wsSuche.Cells.Item(searchRange.Row, customColumn), Excel.Range).Value
+                colResource = 2
+                retObj = wsSuche.Cells.Item(searchRange.Row, colResource).Value
 
             End If
 
