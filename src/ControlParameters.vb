@@ -34,8 +34,8 @@ Friend Class ControlParameters
     ''' Period selections are kept as integer values of Periods. 0 means nothing is stored, and for
     ''' the second range it means all calculated periods.
     ''' </summary>
-    Dim _selPeriodsStarts As Integer = 0
-    Dim _selPeriodsEnds As Integer = 0
+    Dim _selPeriods As Integer = 0
+    Dim _selPeriods2 As Integer = 0
 
     Private _docProperties As Microsoft.Office.Core.DocumentProperties
 
@@ -343,15 +343,15 @@ Friend Class ControlParameters
             End If
 
             If My.Settings.PeriodStarts <> 0 Then
-                _selPeriodsStarts = ReadDocumentProperty(docSelectedPeriods, My.Settings.PeriodStarts)
+                _selPeriods = ReadDocumentProperty(docSelectedPeriods, My.Settings.PeriodStarts)
             Else
-                _selPeriodsStarts = ReadDocumentProperty(docSelectedPeriods, 0)
+                _selPeriods = ReadDocumentProperty(docSelectedPeriods, 0)
             End If
 
             If My.Settings.PeriodEnds <> 0 Then
-                _selPeriodsEnds = ReadDocumentProperty(docSelectedPeriods2, My.Settings.PeriodEnds)
+                _selPeriods2 = ReadDocumentProperty(docSelectedPeriods2, My.Settings.PeriodEnds)
             Else
-                _selPeriodsEnds = ReadDocumentProperty(docSelectedPeriods2, 0)
+                _selPeriods2 = ReadDocumentProperty(docSelectedPeriods2, 0)
             End If
             ' Called directly so the period controls are initialized with the two values read just
             ' above. It has to stay after them.
@@ -419,21 +419,21 @@ Friend Class ControlParameters
         ' and only its Value is replaced.
         If value IsNot Nothing Then
             Dim propertyType As MsoDocProperties
-            Dim tValue As Type = GetType(T)
-            If tValue Is GetType(String) Then
+            Dim valueType As Type = GetType(T)
+            If valueType Is GetType(String) Then
                 propertyType = MsoDocProperties.msoPropertyTypeString
-            ElseIf tValue Is GetType(Integer) Then
+            ElseIf valueType Is GetType(Integer) Then
                 propertyType = MsoDocProperties.msoPropertyTypeNumber
-            ElseIf tValue Is GetType(Date) Then
+            ElseIf valueType Is GetType(Date) Then
                 propertyType = MsoDocProperties.msoPropertyTypeDate
-            ElseIf tValue Is GetType(Boolean) Then
+            ElseIf valueType Is GetType(Boolean) Then
                 propertyType = MsoDocProperties.msoPropertyTypeBoolean
-            ElseIf tValue Is GetType(Long) Then
+            ElseIf valueType Is GetType(Long) Then
                 ' Long is stored as a float property, not as a number property.
                 propertyType = MsoDocProperties.msoPropertyTypeFloat
             Else
                 MessageBox.Show(
-                    String.Format(LoadResource("ErrorCustomDocProperty"), tValue.ToString()),
+                    String.Format(LoadResource("ErrorCustomDocProperty"), valueType.ToString()),
                     LoadResource("ErrorTitle"), MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End If
@@ -532,13 +532,13 @@ Friend Class ControlParameters
                     ctrlViews.DesignViews = bab.Design.Views
                     ctrlDiff.DesignNodes = bab.Design.Columns
                     ctrlDiff2.DesignNodes = bab.Design.Columns
-                    ctrlPeriods.Init(bab.CalculatedPeriods, _selPeriodsStarts, CtrlPeriodsMaskType.SoloAlcuniPeriodi)
+                    ctrlPeriods.Init(bab.CalculatedPeriods, _selPeriods, CtrlPeriodsMaskType.SoloAlcuniPeriodi)
                     ' With no stored end selection, the second range starts out with every
                     ' calculated period selected.
-                    If _selPeriodsEnds = 0 Then
+                    If _selPeriods2 = 0 Then
                         ctrlPeriods2.Init(bab.CalculatedPeriods, bab.CalculatedPeriods, CtrlPeriodsMaskType.SoloAlcuniPeriodi)
                     Else
-                        ctrlPeriods2.Init(bab.CalculatedPeriods, _selPeriodsEnds, CtrlPeriodsMaskType.SoloAlcuniPeriodi)
+                        ctrlPeriods2.Init(bab.CalculatedPeriods, _selPeriods2, CtrlPeriodsMaskType.SoloAlcuniPeriodi)
                     End If
 
                     ctrlViews.Enabled = True
@@ -644,17 +644,17 @@ Friend Class ControlParameters
                 colResource = 4
         End Select
 
-        Dim objValue As Object = CType(wsRes.Cells(rngF.Row, colResource), Excel.Range).Value
+        Dim objValue As Object = wsRes.Cells(rngF.Row, colResource).Value
         ' An empty French entry falls back to German, and an empty German entry to English.
         ' English has no further fallback.
         If objValue Is Nothing OrElse objValue.ToString.Length < 1 Then
             If colResource = 4 Then
                 colResource = 3
-                objValue = CType(wsRes.Cells(rngF.Row, colResource), Excel.Range).Value
+                objValue = wsRes.Cells(rngF.Row, colResource).Value
             End If
             If objValue Is Nothing OrElse (Len(objValue.ToString) < 1 And colResource = 3) Then
                 colResource = 2
-                objValue = CType(wsRes.Cells(rngF.Row, colResource), Excel.Range).Value
+                objValue = wsRes.Cells(rngF.Row, colResource).Value
             End If
         End If
         ' If every fallback is Nothing, the ERR_ marker is returned.
