@@ -296,24 +296,24 @@ Partial Class LoadReportData
     End Sub
     Private Sub LoadDiff(ByVal topCell As Integer, ByVal leftCell As Integer, ByVal rowHeaderVisible As Boolean)
         'get index of diff column within selected nodes 
-        Dim indexName1 As Integer
-        Dim indexName2 As Integer
+        Dim nodeIndex1 As Integer
+        Dim nodeIndex2 As Integer
         Dim lastCol As Integer
         If rowHeaderVisible Then
             ' Indexes are positions within the selected nodes, not sheet columns.
-            indexName1 = _selectedDesignNodes.IndexOf(_selectedDiff(0))
-            indexName2 = _selectedDesignNodes.IndexOf(_selectedDiff(1))
+            nodeIndex1 = _selectedDesignNodes.IndexOf(_selectedDiff(0))
+            nodeIndex2 = _selectedDesignNodes.IndexOf(_selectedDiff(1))
         Else
-            indexName1 = _selectedDesignNodes2.IndexOf(_selectedDiff2(0))
-            indexName2 = _selectedDesignNodes2.IndexOf(_selectedDiff2(1))
+            nodeIndex1 = _selectedDesignNodes2.IndexOf(_selectedDiff2(0))
+            nodeIndex2 = _selectedDesignNodes2.IndexOf(_selectedDiff2(1))
         End If
         'adjust index column number with sheet column number + 1
-        Dim diffColumnLetter1 As Integer = indexName1 + leftCell
-        Dim diffColumnLetter2 As Integer = indexName2 + leftCell
+        Dim diffColumn1 As Integer = nodeIndex1 + leftCell
+        Dim diffColumn2 As Integer = nodeIndex2 + leftCell
         If rowHeaderVisible Then
             'adjust index column number with sheet column number + 2
-            diffColumnLetter1 += 2
-            diffColumnLetter2 += 2
+            diffColumn1 += 2
+            diffColumn2 += 2
 
             'get first or last column of diff range
             lastCol = leftCell + _selectedDesignNodes.Count + 2
@@ -333,7 +333,7 @@ Partial Class LoadReportData
                 ' Row 1 maps to topCell, e.g. topCell 8 gives sheet row 8.
                 Dim currentRow As Integer = topCell + row - 1
                 'add formula
-                Dim formulaDiff As String = "=" & ColumnNumberToLetter(diffColumnLetter1) & currentRow.ToString() & "-" & ColumnNumberToLetter(diffColumnLetter2) & currentRow.ToString()
+                Dim formulaDiff As String = "=" & ColumnNumberToLetter(diffColumn1) & currentRow.ToString() & "-" & ColumnNumberToLetter(diffColumn2) & currentRow.ToString()
                 rng.Cells(row, 1).Formula = formulaDiff
             End If
         Next
@@ -347,11 +347,11 @@ Partial Class LoadReportData
             col1 = _selectedDesignNodes2.IndexOf(_selectedDiffPerc2(0))
             col2 = _selectedDesignNodes2.IndexOf(_selectedDiffPerc2(1))
         End If
-        Dim col1Letter As Integer = col1 + leftCell
-        Dim col2Letter As Integer = col2 + leftCell
+        Dim percColumn1 As Integer = col1 + leftCell
+        Dim percColumn2 As Integer = col2 + leftCell
         If rowHeaderVisible Then
-            col1Letter += 2
-            col2Letter += 2
+            percColumn1 += 2
+            percColumn2 += 2
 
             lastCol = leftCell + _selectedDesignNodes.Count + 2
             ' The percent column follows the diff column when both exist.
@@ -376,11 +376,11 @@ Partial Class LoadReportData
             Else
                 Dim currentRow As Integer = topCell + row - 1
 
-                Dim col2Letter2 As String = ColumnNumberToLetter(col2Letter) & currentRow.ToString()
-                Dim ratioTerm As String = "(" & ColumnNumberToLetter(col1Letter) & currentRow.ToString() & "/" & col2Letter2 & "-1" & ")"
+                Dim divisorCell As String = ColumnNumberToLetter(percColumn2) & currentRow.ToString()
+                Dim ratioTerm As String = "(" & ColumnNumberToLetter(percColumn1) & currentRow.ToString() & "/" & divisorCell & "-1" & ")"
                 ' A zero divisor gives an empty cell instead of a division error. With 110 and 100
                 ' the result is 0.1, shown as 10% once the "0%" format is applied.
-                Dim formulaDiffPerc As String = "=IF(" & col2Letter2 & "=0,""""," & ratioTerm & ")"
+                Dim formulaDiffPerc As String = "=IF(" & divisorCell & "=0,""""," & ratioTerm & ")"
                 rng.Cells(row, 1).Formula = formulaDiffPerc
             End If
         Next
@@ -411,8 +411,8 @@ Partial Class LoadReportData
             rng = Ws.Range(Ws.Cells(topCell, leftCell), Ws.Cells(topCell + _designView.Rows.Count - 1, lastcolRow))
         Else
             ' Right border goes after the second block's node and diff columns.
-            Dim firstcolRow As Integer = leftCell + _selectedDesignNodes2.Count - 1 + CountDiff(False, True)
-            rng = Ws.Range(Ws.Cells(topCell, leftCell), Ws.Cells(topCell + _designView.Rows.Count - 1, firstcolRow))
+            Dim lastcolRow As Integer = leftCell + _selectedDesignNodes2.Count - 1 + CountDiff(False, True)
+            rng = Ws.Range(Ws.Cells(topCell, leftCell), Ws.Cells(topCell + _designView.Rows.Count - 1, lastcolRow))
         End If
         rng.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle() = Excel.XlLineStyle.xlContinuous
     End Sub
@@ -457,29 +457,29 @@ Partial Class LoadReportData
         If String.IsNullOrWhiteSpace(language) Then language = "D"
         ' The resource column is chosen by language: 2 English, 3 German, 4 French; any other code
         ' stays German.
-        Dim LcID As Integer = 3 'German
+        Dim colResource As Integer = 3 'German
         Select Case language
             Case "E"
-                LcID = 2 'English
+                colResource = 2 'English
             Case "D"
-                LcID = 3 'German
+                colResource = 3 'German
             Case "F"
-                LcID = 4 'French
+                colResource = 4 'French
         End Select
 
-        'Test for correct LcID
+        'Test for a text in the chosen language column
         Dim oVal
-        oVal = WsResource.Cells(rngFound.Row, LcID).Value()
+        oVal = WsResource.Cells(rngFound.Row, colResource).Value()
         If oVal Is Nothing OrElse oVal.ToString.Length < 1 Then
             'Try German
-            If LcID = 4 Then
-                LcID = 3
-                oVal = WsResource.Cells(rngFound.Row, LcID).Value()
+            If colResource = 4 Then
+                colResource = 3
+                oVal = WsResource.Cells(rngFound.Row, colResource).Value()
             End If
             'Try English
-            If oVal Is Nothing OrElse Len(oVal.ToString) < 1 And LcID = 3 Then
-                LcID = 2
-                oVal = WsResource.Cells(rngFound.Row, LcID).Value()
+            If oVal Is Nothing OrElse Len(oVal.ToString) < 1 And colResource = 3 Then
+                colResource = 2
+                oVal = WsResource.Cells(rngFound.Row, colResource).Value()
             End If
         End If
         If Not oVal Is Nothing Then
